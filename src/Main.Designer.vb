@@ -1,0 +1,591 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class Main
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(Main))
+        Me.Panel1 = New System.Windows.Forms.Panel()
+        Me.lblURL = New System.Windows.Forms.Label()
+        Me.lblCopyright = New System.Windows.Forms.Label()
+        Me.lblTITLE = New System.Windows.Forms.Label()
+        Me.lblLine = New System.Windows.Forms.Label()
+        Me.ICO = New System.Windows.Forms.PictureBox()
+        Me.ORDERBUTTON = New System.Windows.Forms.Button()
+        Me.Label1 = New System.Windows.Forms.Label()
+        Me.RESULTS = New System.Windows.Forms.ListBox()
+        Me.lblShortDesc = New System.Windows.Forms.Label()
+        Me.FolderBrowserDialog1 = New System.Windows.Forms.FolderBrowserDialog()
+        Me.Button2 = New System.Windows.Forms.Button()
+        Me.ListBox1 = New System.Windows.Forms.ListBox()
+        Me.OpenFileDialog1 = New System.Windows.Forms.OpenFileDialog()
+        Me.Button3 = New System.Windows.Forms.Button()
+        Me.lblFileCount = New System.Windows.Forms.Label()
+        Me.Label3 = New System.Windows.Forms.Label()
+        Me.Button4 = New System.Windows.Forms.Button()
+        Me.Button5 = New System.Windows.Forms.Button()
+        Me.Button6 = New System.Windows.Forms.Button()
+        Me.Label5 = New System.Windows.Forms.Label()
+        Me.Label9 = New System.Windows.Forms.Label()
+        Me.Panel2 = New System.Windows.Forms.Panel()
+        Me.chkCaseUpper = New System.Windows.Forms.RadioButton()
+        Me.chkCaseLower = New System.Windows.Forms.RadioButton()
+        Me.chkCaseSame = New System.Windows.Forms.RadioButton()
+        Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
+        Me.chkOpen = New System.Windows.Forms.CheckBox()
+        Me.Button8 = New System.Windows.Forms.Button()
+        Me.RadioButton6 = New System.Windows.Forms.RadioButton()
+        Me.RadioButton7 = New System.Windows.Forms.RadioButton()
+        Me.tOUT = New System.Windows.Forms.TextBox()
+        Me.Button9 = New System.Windows.Forms.Button()
+        Me.Panel3 = New System.Windows.Forms.Panel()
+        Me.RadioButton1 = New System.Windows.Forms.RadioButton()
+        Me.RadioButton3 = New System.Windows.Forms.RadioButton()
+        Me.Label2 = New System.Windows.Forms.Label()
+        Me.Panel4 = New System.Windows.Forms.Panel()
+        Me.RadioButton4 = New System.Windows.Forms.RadioButton()
+        Me.RadioButton8 = New System.Windows.Forms.RadioButton()
+        Me.PSIZE = New System.Windows.Forms.ComboBox()
+        Me.Label4 = New System.Windows.Forms.Label()
+        Me.Panel1.SuspendLayout()
+        CType(Me.ICO, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.Panel2.SuspendLayout()
+        Me.Panel3.SuspendLayout()
+        Me.Panel4.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'Panel1
+        '
+        Me.Panel1.BackColor = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(255, Byte), Integer), CType(CType(192, Byte), Integer))
+        Me.Panel1.Controls.Add(Me.lblURL)
+        Me.Panel1.Controls.Add(Me.lblCopyright)
+        Me.Panel1.Location = New System.Drawing.Point(15, 440)
+        Me.Panel1.Name = "Panel1"
+        Me.Panel1.Size = New System.Drawing.Size(799, 34)
+        Me.Panel1.TabIndex = 0
+        '
+        'lblURL
+        '
+        Me.lblURL.AutoSize = True
+        Me.lblURL.Cursor = System.Windows.Forms.Cursors.Hand
+        Me.lblURL.Font = New System.Drawing.Font("Verdana", 8.25!, CType((System.Drawing.FontStyle.Bold Or System.Drawing.FontStyle.Underline), System.Drawing.FontStyle), System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblURL.ForeColor = System.Drawing.Color.FromArgb(CType(CType(192, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer))
+        Me.lblURL.Location = New System.Drawing.Point(533, 11)
+        Me.lblURL.Name = "lblURL"
+        Me.lblURL.Size = New System.Drawing.Size(213, 13)
+        Me.lblURL.TabIndex = 1
+        Me.lblURL.Text = "https://www.vendor.example"
+        '
+        'lblCopyright
+        '
+        Me.lblCopyright.AutoSize = True
+        Me.lblCopyright.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblCopyright.Location = New System.Drawing.Point(10, 11)
+        Me.lblCopyright.Name = "lblCopyright"
+        Me.lblCopyright.Size = New System.Drawing.Size(224, 13)
+        Me.lblCopyright.TabIndex = 0
+        Me.lblCopyright.Text = "Copyright © Sample Vendor"
+        '
+        'lblTITLE
+        '
+        Me.lblTITLE.AutoSize = True
+        Me.lblTITLE.BackColor = System.Drawing.Color.White
+        Me.lblTITLE.Font = New System.Drawing.Font("Arial", 15.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblTITLE.Location = New System.Drawing.Point(65, 9)
+        Me.lblTITLE.Name = "lblTITLE"
+        Me.lblTITLE.Size = New System.Drawing.Size(171, 24)
+        Me.lblTITLE.TabIndex = 1
+        Me.lblTITLE.Text = "Application Title"
+        '
+        'lblLine
+        '
+        Me.lblLine.BackColor = System.Drawing.Color.White
+        Me.lblLine.Location = New System.Drawing.Point(-39, -1)
+        Me.lblLine.Name = "lblLine"
+        Me.lblLine.Size = New System.Drawing.Size(1020, 53)
+        Me.lblLine.TabIndex = 2
+        '
+        'ICO
+        '
+        Me.ICO.Image = CType(resources.GetObject("ICO.Image"), System.Drawing.Image)
+        Me.ICO.Location = New System.Drawing.Point(5, 2)
+        Me.ICO.Name = "ICO"
+        Me.ICO.Size = New System.Drawing.Size(45, 45)
+        Me.ICO.SizeMode = System.Windows.Forms.PictureBoxSizeMode.AutoSize
+        Me.ICO.TabIndex = 3
+        Me.ICO.TabStop = False
+        '
+        'ORDERBUTTON
+        '
+        Me.ORDERBUTTON.BackColor = System.Drawing.Color.FromArgb(CType(CType(168, Byte), Integer), CType(CType(189, Byte), Integer), CType(CType(230, Byte), Integer))
+        Me.ORDERBUTTON.FlatAppearance.BorderColor = System.Drawing.Color.FromArgb(CType(CType(108, Byte), Integer), CType(CType(142, Byte), Integer), CType(CType(206, Byte), Integer))
+        Me.ORDERBUTTON.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.ORDERBUTTON.Font = New System.Drawing.Font("Arial", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.ORDERBUTTON.ForeColor = System.Drawing.Color.FromArgb(CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(64, Byte), Integer))
+        Me.ORDERBUTTON.Location = New System.Drawing.Point(661, 10)
+        Me.ORDERBUTTON.Name = "ORDERBUTTON"
+        Me.ORDERBUTTON.Size = New System.Drawing.Size(110, 30)
+        Me.ORDERBUTTON.TabIndex = 4
+        Me.ORDERBUTTON.Text = "Buy it Now"
+        Me.ORDERBUTTON.UseVisualStyleBackColor = False
+        '
+        'Label1
+        '
+        Me.Label1.BackColor = System.Drawing.Color.White
+        Me.Label1.Location = New System.Drawing.Point(-14, 53)
+        Me.Label1.Name = "Label1"
+        Me.Label1.Size = New System.Drawing.Size(1020, 1)
+        Me.Label1.TabIndex = 5
+        '
+        'RESULTS
+        '
+        Me.RESULTS.Font = New System.Drawing.Font("Verdana", 6.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RESULTS.FormattingEnabled = True
+        Me.RESULTS.ItemHeight = 12
+        Me.RESULTS.Location = New System.Drawing.Point(15, 382)
+        Me.RESULTS.Name = "RESULTS"
+        Me.RESULTS.Size = New System.Drawing.Size(799, 52)
+        Me.RESULTS.TabIndex = 6
+        '
+        'lblShortDesc
+        '
+        Me.lblShortDesc.AutoSize = True
+        Me.lblShortDesc.BackColor = System.Drawing.Color.White
+        Me.lblShortDesc.Font = New System.Drawing.Font("Arial", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblShortDesc.Location = New System.Drawing.Point(66, 33)
+        Me.lblShortDesc.Name = "lblShortDesc"
+        Me.lblShortDesc.Size = New System.Drawing.Size(82, 14)
+        Me.lblShortDesc.TabIndex = 13
+        Me.lblShortDesc.Text = "Application Title"
+        '
+        'Button2
+        '
+        Me.Button2.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button2.Location = New System.Drawing.Point(190, 67)
+        Me.Button2.Name = "Button2"
+        Me.Button2.Size = New System.Drawing.Size(189, 32)
+        Me.Button2.TabIndex = 14
+        Me.Button2.Text = "Add Images"
+        Me.Button2.UseVisualStyleBackColor = True
+        '
+        'ListBox1
+        '
+        Me.ListBox1.Font = New System.Drawing.Font("Verdana", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.ListBox1.FormattingEnabled = True
+        Me.ListBox1.ItemHeight = 16
+        Me.ListBox1.Location = New System.Drawing.Point(138, 105)
+        Me.ListBox1.Name = "ListBox1"
+        Me.ListBox1.Size = New System.Drawing.Size(676, 100)
+        Me.ListBox1.TabIndex = 15
+        '
+        'OpenFileDialog1
+        '
+        Me.OpenFileDialog1.FileName = "OpenFileDialog1"
+        '
+        'Button3
+        '
+        Me.Button3.Location = New System.Drawing.Point(24, 67)
+        Me.Button3.Name = "Button3"
+        Me.Button3.Size = New System.Drawing.Size(108, 32)
+        Me.Button3.TabIndex = 16
+        Me.Button3.Text = "Clear"
+        Me.Button3.UseVisualStyleBackColor = True
+        '
+        'lblFileCount
+        '
+        Me.lblFileCount.Location = New System.Drawing.Point(724, 87)
+        Me.lblFileCount.Name = "lblFileCount"
+        Me.lblFileCount.Size = New System.Drawing.Size(90, 15)
+        Me.lblFileCount.TabIndex = 17
+        Me.lblFileCount.Text = "0 files"
+        Me.lblFileCount.TextAlign = System.Drawing.ContentAlignment.MiddleRight
+        '
+        'Label3
+        '
+        Me.Label3.Font = New System.Drawing.Font("Verdana", 6.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Label3.Location = New System.Drawing.Point(24, 105)
+        Me.Label3.Name = "Label3"
+        Me.Label3.Size = New System.Drawing.Size(79, 85)
+        Me.Label3.TabIndex = 18
+        Me.Label3.Text = "Images" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "will be" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "processed" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "in the order" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "shown."
+        Me.Label3.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+        '
+        'Button4
+        '
+        Me.Button4.Font = New System.Drawing.Font("Verdana", 14.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button4.Location = New System.Drawing.Point(91, 105)
+        Me.Button4.Name = "Button4"
+        Me.Button4.Size = New System.Drawing.Size(41, 47)
+        Me.Button4.TabIndex = 19
+        Me.Button4.Text = "↑"
+        Me.Button4.UseVisualStyleBackColor = True
+        '
+        'Button5
+        '
+        Me.Button5.Font = New System.Drawing.Font("Verdana", 14.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button5.Location = New System.Drawing.Point(91, 158)
+        Me.Button5.Name = "Button5"
+        Me.Button5.Size = New System.Drawing.Size(41, 47)
+        Me.Button5.TabIndex = 20
+        Me.Button5.Text = "↓"
+        Me.Button5.UseVisualStyleBackColor = True
+        '
+        'Button6
+        '
+        Me.Button6.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button6.Location = New System.Drawing.Point(625, 310)
+        Me.Button6.Name = "Button6"
+        Me.Button6.Size = New System.Drawing.Size(189, 54)
+        Me.Button6.TabIndex = 22
+        Me.Button6.Text = "Start"
+        Me.Button6.UseVisualStyleBackColor = True
+        '
+        'Label5
+        '
+        Me.Label5.AutoSize = True
+        Me.Label5.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Label5.Location = New System.Drawing.Point(287, 241)
+        Me.Label5.Name = "Label5"
+        Me.Label5.Size = New System.Drawing.Size(59, 13)
+        Me.Label5.TabIndex = 27
+        Me.Label5.Text = "Save As"
+        Me.Label5.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+        '
+        'Label9
+        '
+        Me.Label9.AutoSize = True
+        Me.Label9.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Label9.Location = New System.Drawing.Point(4, 7)
+        Me.Label9.Name = "Label9"
+        Me.Label9.Size = New System.Drawing.Size(79, 13)
+        Me.Label9.TabIndex = 31
+        Me.Label9.Text = "File Names"
+        Me.Label9.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+        '
+        'Panel2
+        '
+        Me.Panel2.Controls.Add(Me.chkCaseUpper)
+        Me.Panel2.Controls.Add(Me.chkCaseLower)
+        Me.Panel2.Controls.Add(Me.chkCaseSame)
+        Me.Panel2.Controls.Add(Me.Label9)
+        Me.Panel2.Location = New System.Drawing.Point(248, 473)
+        Me.Panel2.Name = "Panel2"
+        Me.Panel2.Size = New System.Drawing.Size(160, 96)
+        Me.Panel2.TabIndex = 35
+        Me.Panel2.Visible = False
+        '
+        'chkCaseUpper
+        '
+        Me.chkCaseUpper.AutoSize = True
+        Me.chkCaseUpper.Location = New System.Drawing.Point(10, 53)
+        Me.chkCaseUpper.Name = "chkCaseUpper"
+        Me.chkCaseUpper.Size = New System.Drawing.Size(122, 17)
+        Me.chkCaseUpper.TabIndex = 34
+        Me.chkCaseUpper.Text = "ALL UPPER CASE"
+        Me.chkCaseUpper.UseVisualStyleBackColor = True
+        '
+        'chkCaseLower
+        '
+        Me.chkCaseLower.AutoSize = True
+        Me.chkCaseLower.Location = New System.Drawing.Point(10, 72)
+        Me.chkCaseLower.Name = "chkCaseLower"
+        Me.chkCaseLower.Size = New System.Drawing.Size(103, 17)
+        Me.chkCaseLower.TabIndex = 33
+        Me.chkCaseLower.Text = "all lower case"
+        Me.chkCaseLower.UseVisualStyleBackColor = True
+        '
+        'chkCaseSame
+        '
+        Me.chkCaseSame.AutoSize = True
+        Me.chkCaseSame.Checked = True
+        Me.chkCaseSame.Location = New System.Drawing.Point(10, 35)
+        Me.chkCaseSame.Name = "chkCaseSame"
+        Me.chkCaseSame.Size = New System.Drawing.Size(88, 17)
+        Me.chkCaseSame.TabIndex = 32
+        Me.chkCaseSame.TabStop = True
+        Me.chkCaseSame.Text = "No Change"
+        Me.chkCaseSame.UseVisualStyleBackColor = True
+        '
+        'SaveFileDialog1
+        '
+        Me.SaveFileDialog1.FileName = "  "
+        '
+        'chkOpen
+        '
+        Me.chkOpen.AutoSize = True
+        Me.chkOpen.Checked = True
+        Me.chkOpen.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.chkOpen.Font = New System.Drawing.Font("Verdana", 6.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.chkOpen.Location = New System.Drawing.Point(640, 288)
+        Me.chkOpen.Name = "chkOpen"
+        Me.chkOpen.Size = New System.Drawing.Size(166, 16)
+        Me.chkOpen.TabIndex = 43
+        Me.chkOpen.Text = "Open Folder When Complete"
+        Me.chkOpen.UseVisualStyleBackColor = True
+        '
+        'Button8
+        '
+        Me.Button8.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button8.ForeColor = System.Drawing.Color.FromArgb(CType(CType(192, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(0, Byte), Integer))
+        Me.Button8.Location = New System.Drawing.Point(138, 67)
+        Me.Button8.Name = "Button8"
+        Me.Button8.Size = New System.Drawing.Size(46, 32)
+        Me.Button8.TabIndex = 45
+        Me.Button8.Text = "X"
+        Me.Button8.UseVisualStyleBackColor = True
+        '
+        'RadioButton6
+        '
+        Me.RadioButton6.AutoSize = True
+        Me.RadioButton6.Location = New System.Drawing.Point(290, 269)
+        Me.RadioButton6.Name = "RadioButton6"
+        Me.RadioButton6.Size = New System.Drawing.Size(198, 17)
+        Me.RadioButton6.TabIndex = 47
+        Me.RadioButton6.Text = "Create PDF in Same Directory"
+        Me.RadioButton6.UseVisualStyleBackColor = True
+        '
+        'RadioButton7
+        '
+        Me.RadioButton7.AutoSize = True
+        Me.RadioButton7.Checked = True
+        Me.RadioButton7.Location = New System.Drawing.Point(290, 287)
+        Me.RadioButton7.Name = "RadioButton7"
+        Me.RadioButton7.Size = New System.Drawing.Size(145, 17)
+        Me.RadioButton7.TabIndex = 48
+        Me.RadioButton7.TabStop = True
+        Me.RadioButton7.Text = "Create PDF Files in..."
+        Me.RadioButton7.UseVisualStyleBackColor = True
+        '
+        'tOUT
+        '
+        Me.tOUT.Location = New System.Drawing.Point(290, 310)
+        Me.tOUT.Multiline = True
+        Me.tOUT.Name = "tOUT"
+        Me.tOUT.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.tOUT.Size = New System.Drawing.Size(316, 54)
+        Me.tOUT.TabIndex = 49
+        Me.tOUT.Text = "C:\Output\"
+        '
+        'Button9
+        '
+        Me.Button9.Font = New System.Drawing.Font("Verdana", 6.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button9.Location = New System.Drawing.Point(530, 277)
+        Me.Button9.Name = "Button9"
+        Me.Button9.Size = New System.Drawing.Size(76, 27)
+        Me.Button9.TabIndex = 50
+        Me.Button9.Text = "Browse"
+        Me.Button9.UseVisualStyleBackColor = True
+        '
+        'Panel3
+        '
+        Me.Panel3.Controls.Add(Me.PSIZE)
+        Me.Panel3.Controls.Add(Me.RadioButton1)
+        Me.Panel3.Controls.Add(Me.RadioButton3)
+        Me.Panel3.Controls.Add(Me.Label2)
+        Me.Panel3.Location = New System.Drawing.Point(423, 480)
+        Me.Panel3.Name = "Panel3"
+        Me.Panel3.Size = New System.Drawing.Size(169, 96)
+        Me.Panel3.TabIndex = 51
+        Me.Panel3.Visible = False
+        '
+        'RadioButton1
+        '
+        Me.RadioButton1.AutoSize = True
+        Me.RadioButton1.Location = New System.Drawing.Point(10, 53)
+        Me.RadioButton1.Name = "RadioButton1"
+        Me.RadioButton1.Size = New System.Drawing.Size(67, 17)
+        Me.RadioButton1.TabIndex = 34
+        Me.RadioButton1.Text = "Specify"
+        Me.RadioButton1.UseVisualStyleBackColor = True
+        '
+        'RadioButton3
+        '
+        Me.RadioButton3.AutoSize = True
+        Me.RadioButton3.Checked = True
+        Me.RadioButton3.Location = New System.Drawing.Point(10, 35)
+        Me.RadioButton3.Name = "RadioButton3"
+        Me.RadioButton3.Size = New System.Drawing.Size(140, 17)
+        Me.RadioButton3.TabIndex = 32
+        Me.RadioButton3.TabStop = True
+        Me.RadioButton3.Text = "Match PDF to Image"
+        Me.RadioButton3.UseVisualStyleBackColor = True
+        '
+        'Label2
+        '
+        Me.Label2.AutoSize = True
+        Me.Label2.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Label2.Location = New System.Drawing.Point(4, 7)
+        Me.Label2.Name = "Label2"
+        Me.Label2.Size = New System.Drawing.Size(99, 13)
+        Me.Label2.TabIndex = 31
+        Me.Label2.Text = "PDF Page Size"
+        Me.Label2.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+        '
+        'Panel4
+        '
+        Me.Panel4.BackColor = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(224, Byte), Integer), CType(CType(192, Byte), Integer))
+        Me.Panel4.Controls.Add(Me.Label4)
+        Me.Panel4.Controls.Add(Me.RadioButton4)
+        Me.Panel4.Controls.Add(Me.RadioButton8)
+        Me.Panel4.Location = New System.Drawing.Point(21, 236)
+        Me.Panel4.Name = "Panel4"
+        Me.Panel4.Size = New System.Drawing.Size(246, 128)
+        Me.Panel4.TabIndex = 52
+        '
+        'RadioButton4
+        '
+        Me.RadioButton4.AutoSize = True
+        Me.RadioButton4.Font = New System.Drawing.Font("Verdana", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RadioButton4.Location = New System.Drawing.Point(13, 88)
+        Me.RadioButton4.Name = "RadioButton4"
+        Me.RadioButton4.Size = New System.Drawing.Size(209, 20)
+        Me.RadioButton4.TabIndex = 34
+        Me.RadioButton4.Text = "Join all images into one PDF"
+        Me.RadioButton4.UseVisualStyleBackColor = True
+        '
+        'RadioButton8
+        '
+        Me.RadioButton8.AutoSize = True
+        Me.RadioButton8.Checked = True
+        Me.RadioButton8.Font = New System.Drawing.Font("Verdana", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RadioButton8.Location = New System.Drawing.Point(13, 58)
+        Me.RadioButton8.Name = "RadioButton8"
+        Me.RadioButton8.Size = New System.Drawing.Size(216, 20)
+        Me.RadioButton8.TabIndex = 32
+        Me.RadioButton8.TabStop = True
+        Me.RadioButton8.Text = "Create a PDF for each image"
+        Me.RadioButton8.UseVisualStyleBackColor = True
+        '
+        'PSIZE
+        '
+        Me.PSIZE.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.PSIZE.FormattingEnabled = True
+        Me.PSIZE.Location = New System.Drawing.Point(9, 72)
+        Me.PSIZE.Name = "PSIZE"
+        Me.PSIZE.Size = New System.Drawing.Size(151, 21)
+        Me.PSIZE.TabIndex = 35
+        Me.PSIZE.Visible = False
+        '
+        'Label4
+        '
+        Me.Label4.Font = New System.Drawing.Font("Arial", 14.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Label4.ForeColor = System.Drawing.Color.Maroon
+        Me.Label4.Location = New System.Drawing.Point(13, 10)
+        Me.Label4.Name = "Label4"
+        Me.Label4.Size = New System.Drawing.Size(219, 36)
+        Me.Label4.TabIndex = 35
+        Me.Label4.Text = "FILE MODE"
+        Me.Label4.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        '
+        'Main
+        '
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+        Me.ClientSize = New System.Drawing.Size(826, 484)
+        Me.Controls.Add(Me.Panel4)
+        Me.Controls.Add(Me.Panel3)
+        Me.Controls.Add(Me.Button9)
+        Me.Controls.Add(Me.tOUT)
+        Me.Controls.Add(Me.RadioButton7)
+        Me.Controls.Add(Me.RadioButton6)
+        Me.Controls.Add(Me.Button8)
+        Me.Controls.Add(Me.chkOpen)
+        Me.Controls.Add(Me.Panel2)
+        Me.Controls.Add(Me.Label5)
+        Me.Controls.Add(Me.Button6)
+        Me.Controls.Add(Me.Button5)
+        Me.Controls.Add(Me.Button4)
+        Me.Controls.Add(Me.lblFileCount)
+        Me.Controls.Add(Me.Button3)
+        Me.Controls.Add(Me.ListBox1)
+        Me.Controls.Add(Me.Button2)
+        Me.Controls.Add(Me.lblShortDesc)
+        Me.Controls.Add(Me.RESULTS)
+        Me.Controls.Add(Me.Label1)
+        Me.Controls.Add(Me.ORDERBUTTON)
+        Me.Controls.Add(Me.ICO)
+        Me.Controls.Add(Me.lblTITLE)
+        Me.Controls.Add(Me.Panel1)
+        Me.Controls.Add(Me.lblLine)
+        Me.Controls.Add(Me.Label3)
+        Me.Font = New System.Drawing.Font("Verdana", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
+        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.MaximizeBox = False
+        Me.Name = "Main"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        Me.Text = "Generate Word List"
+        Me.Panel1.ResumeLayout(False)
+        Me.Panel1.PerformLayout()
+        CType(Me.ICO, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.Panel2.ResumeLayout(False)
+        Me.Panel2.PerformLayout()
+        Me.Panel3.ResumeLayout(False)
+        Me.Panel3.PerformLayout()
+        Me.Panel4.ResumeLayout(False)
+        Me.Panel4.PerformLayout()
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents lblURL As System.Windows.Forms.Label
+    Friend WithEvents lblCopyright As System.Windows.Forms.Label
+    Friend WithEvents lblTITLE As System.Windows.Forms.Label
+    Friend WithEvents lblLine As System.Windows.Forms.Label
+    Friend WithEvents ICO As System.Windows.Forms.PictureBox
+    Friend WithEvents ORDERBUTTON As System.Windows.Forms.Button
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents RESULTS As System.Windows.Forms.ListBox
+    Friend WithEvents lblShortDesc As System.Windows.Forms.Label
+    Friend WithEvents FolderBrowserDialog1 As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents Button2 As System.Windows.Forms.Button
+    Friend WithEvents ListBox1 As System.Windows.Forms.ListBox
+    Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents lblFileCount As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Button4 As System.Windows.Forms.Button
+    Friend WithEvents Button5 As System.Windows.Forms.Button
+    Friend WithEvents Button6 As System.Windows.Forms.Button
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents chkCaseUpper As System.Windows.Forms.RadioButton
+    Friend WithEvents chkCaseLower As System.Windows.Forms.RadioButton
+    Friend WithEvents chkCaseSame As System.Windows.Forms.RadioButton
+    Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents chkOpen As System.Windows.Forms.CheckBox
+    Friend WithEvents Button8 As System.Windows.Forms.Button
+    Friend WithEvents RadioButton6 As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButton7 As System.Windows.Forms.RadioButton
+    Friend WithEvents tOUT As System.Windows.Forms.TextBox
+    Friend WithEvents Button9 As System.Windows.Forms.Button
+    Friend WithEvents Panel3 As System.Windows.Forms.Panel
+    Friend WithEvents RadioButton1 As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButton3 As System.Windows.Forms.RadioButton
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents Panel4 As System.Windows.Forms.Panel
+    Friend WithEvents RadioButton4 As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButton8 As System.Windows.Forms.RadioButton
+    Friend WithEvents PSIZE As System.Windows.Forms.ComboBox
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+
+End Class
