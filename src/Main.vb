@@ -121,6 +121,7 @@ Public Class Main
 
         If MsgBox("Would you like to clear the list?", vbYesNo + vbInformation, "Clear") = MsgBoxResult.Yes Then
             ListBox1.Items.Clear()
+            Call UpdateStats()
         End If
 
     End Sub
@@ -136,7 +137,7 @@ Public Class Main
 
         If MsgBox("Would you like to remove this item?" & vbCrLf & vbCrLf & s, vbYesNo + vbInformation, "Remove") = MsgBoxResult.Yes Then
             ListBox1.Items.RemoveAt(ListBox1.SelectedIndex)
-
+            Call UpdateStats()
         End If
     End Sub
 
@@ -157,7 +158,8 @@ Public Class Main
         If ListBox1.SelectedIndex > 0 Then
             Dim i As Integer = ListBox1.SelectedIndex - 1
             ListBox1.Items.Insert(i, ListBox1.SelectedItem)
-            ListBox1.Items.RemoveAt(ListBox1.SelectedIndex)
+            ' The original now stands two below the copy.
+            ListBox1.Items.RemoveAt(i + 2)
             ListBox1.SelectedIndex = i
         End If
     End Sub

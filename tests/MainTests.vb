@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Threading
 Imports Windows_Convert
+Imports Windows_Convert.Functions
 Imports Xunit
 
 Public Class MainTests
@@ -82,6 +83,23 @@ Public Class MainTests
         Return String.Join(" ", f.ListBox1.Items.Cast(Of String).Select(Function(s) s.Split(" "c)(0)))
     End Function
 
+    Private Shared Sub List(ByVal f As Main, ParamArray paths() As String)
+        For Each p As String In paths
+            f.ListBox1.Items.Add(Path.GetFileName(p) & Space(500) & "<>" & p)
+        Next
+        f.UpdateStats()
+    End Sub
+
+    Private Shared Function Pages(ByVal pdf As String) As String
+        Using doc = PdfSharp.Pdf.IO.PdfReader.Open(pdf, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+            Return String.Join(" ", doc.Pages.Cast(Of PdfSharp.Pdf.PdfPage).Select(Function(pg) pg.Width.Point & "x" & pg.Height.Point))
+        End Using
+    End Function
+
+    Private Shared Function Logged(ByVal f As Main, ByVal text As String) As Boolean
+        Return f.RESULTS.Items.Cast(Of String).Any(Function(l) l.Contains(text))
+    End Function
+
     <Fact>
     Public Sub StartShowsTitlesPageSizesAndLog()
         OnForm(Sub(f)
@@ -96,25 +114,156 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub AddImagesKeepsFullPathAndStopsAtTheTrialLimit()
+    Public Sub AddImagesKeepsFullPathsAndStopsAtTheTrialLimit()
+        Dim d As String = NewFolder()
+        For n As Integer = 1 To 3
+            MakeImage(d, "p" & n & ".png", 4, 4)
+        Next
+        OnForm(Sub(f)
+                   f.OpenFileDialog1.InitialDirectory = d
+                   Answer("Open|""p1.png"" ""p2.png"" ""p3.png""")
+                   f.Button2.PerformClick()
+                   Assert.Equal("3 files", f.lblFileCount.Text)
+                   Assert.EndsWith("<>" & Path.Combine(d, "p3.png"), f.ListBox1.Items(2).ToString())
+
+                   ' With 3 listed and 2 picked, one is added, then the prompt stops the rest.
+                   Dim captions = Answer("Open|""p2.png"" ""p3.png""", "No")
+                   f.Button2.PerformClick()
+                   Assert.Equal({"Open", "Notice"}, captions.ToArray())
+                   Assert.Equal("p1.png p2.png p3.png p2.png", Names(f))
+                   Assert.Equal("4 files", f.lblFileCount.Text)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RemoveAsksOnlyWhenAnItemIsSelected()
+        OnForm(Sub(f)
+                   List(f, "/x/a.png", "/x/b.png")
+                   Dim captions = Answer("Yes")
+                   f.Button8.PerformClick()
+                   Assert.Empty(captions)
+                   f.ListBox1.SelectedIndex = 0
+                   f.Button8.PerformClick()
+                   Assert.Equal({"Remove"}, captions.ToArray())
+                   Assert.Equal("b.png", Names(f))
+                   Assert.Equal("1 files", f.lblFileCount.Text)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClearAsksOnlyWhenTheListHasItems()
+        OnForm(Sub(f)
+                   Dim captions = Answer("Yes", "Yes")
+                   f.Button3.PerformClick()
+                   Assert.Empty(captions)
+                   List(f, "/x/a.png", "/x/b.png")
+                   Assert.Equal("2 files", f.lblFileCount.Text)
+                   f.Button3.PerformClick()
+                   Assert.Equal({"Clear"}, captions.ToArray())
+                   Assert.Equal(0, f.ListBox1.Items.Count)
+                   Assert.Equal("0 files", f.lblFileCount.Text)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MoveUpAndDownSwapWithTheNeighbourButNotPastTheEnds()
+        OnForm(Sub(f)
+                   List(f, "/x/a", "/x/b", "/x/c", "/x/d")
+                   f.ListBox1.SelectedIndex = 2
+                   f.Button4.PerformClick()
+                   Assert.Equal("a c b d", Names(f))
+                   Assert.Equal(1, f.ListBox1.SelectedIndex)
+                   f.Button5.PerformClick()
+                   f.Button5.PerformClick()
+                   Assert.Equal("a b d c", Names(f))
+                   Assert.Equal(3, f.ListBox1.SelectedIndex)
+                   f.Button5.PerformClick()
+                   f.ListBox1.SelectedIndex = 0
+                   f.Button4.PerformClick()
+                   Assert.Equal("a b d c", Names(f))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsePicksTheOutputFolderAndTheOptionsGreyTheBox()
         Dim d As String = NewFolder()
         OnForm(Sub(f)
-                   Dim picked As String = ""
-                   For n As Integer = 1 To 3
-                       picked &= """" & Path.GetFileName(MakeImage(d, "p" & n & ".png", 4, 4)) & """ "
-                   Next
-                   Answer("Open|" & Path.Combine(d, "p1.png"))
-                   f.Button2.PerformClick()
-                   Answer("Open|" & picked)
-                   f.Button2.PerformClick()
-                   Assert.Equal("p1.png p1.png p2.png p3.png", Names(f))
-                   Assert.EndsWith("<>" & Path.Combine(d, "p3.png"), f.ListBox1.Items(3).ToString())
-                   Assert.Equal("4 files", f.lblFileCount.Text)
+                   f.RadioButton6.Checked = True
+                   Assert.False(f.tOUT.Enabled)
+                   f.FolderBrowserDialog1.SelectedPath = d
+                   Answer("OK")
+                   f.Button9.PerformClick()
+                   Assert.True(f.RadioButton7.Checked)
+                   Assert.True(f.tOUT.Enabled)
+                   Assert.Equal(d, f.tOUT.Text)
+               End Sub)
+    End Sub
 
-                   Dim captions = Answer("Open|" & Path.Combine(d, "p2.png"), "No")
-                   f.Button2.PerformClick()
-                   Assert.Equal({"Notice"}, captions.Skip(1).ToArray())
-                   Assert.Equal("4 files", f.lblFileCount.Text)
+    <Fact>
+    Public Sub StartWritesOnePdfPerImageAndKeepsTheFolder()
+        Dim d As String = NewFolder()
+        Dim outDir As String = Path.Combine(d, "out", "sub")
+        Dim saved As String = RegLoad("tout", "")
+        Try
+            OnForm(Sub(f)
+                       List(f, MakeImage(d, "a.png", 30, 20), MakeImage(d, "b.png", 40, 50))
+                       f.chkOpen.Checked = False
+                       f.tOUT.Text = outDir
+                       Answer("Yes")
+                       f.Button6.PerformClick()
+                       Assert.Equal("30x20", Pages(Path.Combine(outDir, "a.pdf")))
+                       Assert.Equal("40x50", Pages(Path.Combine(outDir, "b.pdf")))
+                       Assert.Contains("/Image", File.ReadAllText(Path.Combine(outDir, "a.pdf")))
+                       Assert.True(Logged(f, "Saving a.pdf in "))
+                       Assert.True(Logged(f, "The Process is Complete!"))
+
+                       f.RadioButton6.Checked = True
+                       Answer("Yes")
+                       f.Button6.PerformClick()
+                       Assert.Equal("40x50", Pages(Path.Combine(d, "b.pdf")))
+                   End Sub)
+            OnForm(Sub(f) Assert.Equal(outDir, f.tOUT.Text))
+        Finally
+            RegSave("tout", saved)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartJoinsAllImagesIntoOnePdfInListOrder()
+        Dim d As String = NewFolder()
+        Dim joined As String = Path.Combine(d, "all.pdf")
+        OnForm(Sub(f)
+                   List(f, MakeImage(d, "b.png", 40, 50), MakeImage(d, "a.png", 30, 20))
+                   f.chkOpen.Checked = False
+                   f.tOUT.Text = d
+                   f.RadioButton4.Checked = True
+                   Answer("Yes", "Save|" & joined)
+                   f.Button6.PerformClick()
+                   Assert.Equal("40x50 30x20", Pages(joined))
+                   Assert.False(File.Exists(Path.Combine(d, "a.pdf")))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StartReportsAnEmptyListAFolderThatCannotBeMadeAndAnUnreadableImage()
+        Dim d As String = NewFolder()
+        Dim blocker As String = Path.Combine(d, "file")
+        File.WriteAllText(blocker, "")
+        File.WriteAllText(Path.Combine(d, "bad.png"), "not an image")
+        OnForm(Sub(f)
+                   f.chkOpen.Checked = False
+                   Dim captions = Answer("OK", "OK", "Yes")
+                   f.Button6.PerformClick()
+                   List(f, Path.Combine(d, "bad.png"))
+                   f.tOUT.Text = Path.Combine(blocker, "sub")
+                   f.Button6.PerformClick()
+                   Assert.Equal({"Notice", "Error"}, captions.ToArray())
+
+                   f.tOUT.Text = d
+                   f.Button6.PerformClick()
+                   Assert.True(Logged(f, "Error: "))
+                   Assert.True(f.Button6.Enabled)
+                   Assert.False(File.Exists(Path.Combine(d, "bad.pdf")))
                End Sub)
     End Sub
 End Class
