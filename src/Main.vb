@@ -257,7 +257,7 @@ Public Class Main
 
             Dim oImage = PdfSharp.Drawing.XImage.FromFile(sFullNameFromSource)
 
-            sFileName = ReplaceAnyCase(sFileName, GetFileExtension(sFileName), "")
+            sFileName = Mid(sFileName, 1, Len(sFileName) - Len(GetFileExtension(sFileName)))
 
             ' No dot is added here, so the dot left after removing the extension must become the
             ' one before "pdf".
@@ -334,10 +334,19 @@ Public Class Main
                 Dim newwidth As Integer = 0
                 Dim newheight As Integer = 0
 
+                ' Scaled to the page width, or to its height where that is smaller, keeping the
+                ' image's proportions.
                 newwidth = CInt(oPage.Width)
-
+                newheight = CInt(newwidth * oImage.PixelHeight / oImage.PixelWidth)
+                If newheight > oPage.Height Then
+                    newheight = CInt(oPage.Height)
+                    newwidth = CInt(newheight * oImage.PixelWidth / oImage.PixelHeight)
+                End If
+                gfx.DrawImage(oImage, 0, 0, newwidth, newheight)
 
             End If
+            gfx.Dispose()
+            oImage.Dispose()
 
             If RadioButton8.Checked = True Then
 

@@ -221,6 +221,13 @@ Public Class MainTests
                        Answer("Yes")
                        f.Button6.PerformClick()
                        Assert.Equal("40x50", Pages(Path.Combine(d, "b.pdf")))
+
+                       ' On a chosen paper size the image is drawn too, not left out.
+                       f.RadioButton1.Checked = True
+                       Answer("Yes")
+                       f.Button6.PerformClick()
+                       Assert.Equal("595x842", Pages(Path.Combine(d, "b.pdf")))
+                       Assert.Contains("/Image", File.ReadAllText(Path.Combine(d, "b.pdf")))
                    End Sub)
             OnForm(Sub(f) Assert.Equal(outDir, f.tOUT.Text))
         Finally
