@@ -153,7 +153,7 @@ Public Class MainTests
     <Fact>
     Public Sub ClearAsksOnlyWhenTheListHasItems()
         OnForm(Sub(f)
-                   Dim captions = Answer("Yes", "Yes")
+                   Dim captions = Answer("Yes")
                    f.Button3.PerformClick()
                    Assert.Empty(captions)
                    List(f, "/x/a.png", "/x/b.png")
