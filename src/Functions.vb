@@ -68,8 +68,4 @@ Module Functions
         File.Delete(sPath)
     End Sub
 
-    Function I(ByVal s As String) As String
-        I = LCase(s)
-    End Function
-
 End Module

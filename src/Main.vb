@@ -291,7 +291,7 @@ Public Class Main
                 If RadioButton1.Checked = True Then
                     ' Each PSIZE entry added in Main_Load needs a case here. An unmatched value
                     ' leaves the page size unchanged.
-                    Select Case I(PSIZE.Text)
+                    Select Case LCase(PSIZE.Text)
 
                         Case "a0" : oPage.Size = PageSize.A0
                         Case "a1" : oPage.Size = PageSize.A1
