@@ -39,7 +39,7 @@ Public Class Main
         Call OPEN_ORDERING_URL()
 
     End Sub
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ORDERBUTTON.Click
+    Private Sub ORDERBUTTON_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ORDERBUTTON.Click
         Call OPEN_ORDERING_URL()
 
     End Sub
@@ -49,9 +49,9 @@ Public Class Main
         RESULTS.Items.Insert(0, TimeOfDay.ToLongTimeString & " - " & s)
         ' Newest entries go on top. When an insert takes the count to 1001, the entry at index
         ' 1000 (the oldest) is removed.
-        Dim a As Integer = 1000
-        If RESULTS.Items.Count > a Then
-            RESULTS.Items.RemoveAt(a)
+        Dim iMaxEntries As Integer = 1000
+        If RESULTS.Items.Count > iMaxEntries Then
+            RESULTS.Items.RemoveAt(iMaxEntries)
         End If
         ' Lets the log repaint while the conversion loop is still running.
         Application.DoEvents()
@@ -235,24 +235,24 @@ Public Class Main
         ' Saved only once a run starts, and read back by Main_Load on the next launch.
         RegSave("tout", tOUT.Text)
 
-        Dim sPDFDIR As String = ""
+        Dim sPDFPath As String = ""
         ' In per-image mode this document is saved and replaced after every image, so each PDF has
         ' one page. In join mode pages build up until the save after the loop.
         Dim oPDFDoc = New PdfDocument()
         oPDFDoc.Info.Title = "Images"
         Dim X As Integer
-        Dim url As String
+        Dim sEntry As String
         Dim sFileName As String
         Dim sFullNameFromSource As String
         For X = 0 To ListBox1.Items.Count - 1
 
-            url = Trim(ListBox1.Items(X).ToString)
+            sEntry = Trim(ListBox1.Items(X).ToString)
             ' Entries without the "<>" separator are logged and skipped.
-            If InStr(url, "<>") = 0 Then
-                Say("Error on " & url)
+            If InStr(sEntry, "<>") = 0 Then
+                Say("Error on " & sEntry)
                 GoTo SkipThis
             End If
-            sFullNameFromSource = Get_Part(url, "<>", 2)
+            sFullNameFromSource = Get_Part(sEntry, "<>", 2)
             sFileName = Filename_Only(sFullNameFromSource)
 
             Dim oImage = PdfSharp.Drawing.XImage.FromFile(sFullNameFromSource)
@@ -271,10 +271,10 @@ Public Class Main
                 sFinal = LCase(sFinal)
             End If
             If RadioButton6.Checked = True Then
-                sPDFDIR = ReplaceAnyCase(sFullNameFromSource, Filename_Only(sFullNameFromSource), "") & sFinal
+                sPDFPath = ReplaceAnyCase(sFullNameFromSource, Filename_Only(sFullNameFromSource), "") & sFinal
             Else
                 If RadioButton7.Checked = True Then
-                    sPDFDIR = OUTPUT_DIR & sFinal
+                    sPDFPath = OUTPUT_DIR & sFinal
                 End If
             End If
 
@@ -350,11 +350,11 @@ Public Class Main
 
             If RadioButton8.Checked = True Then
 
-                Say("Saving " + sFinal + " in " + sPDFDIR)
+                Say("Saving " + sFinal + " in " + sPDFPath)
                 ' The old file is deleted before saving so the new document replaces it.
-                KillAFile(sPDFDIR)
+                KillAFile(sPDFPath)
                 Application.DoEvents()
-                oPDFDoc.Save(sPDFDIR)
+                oPDFDoc.Save(sPDFPath)
 
                 ' A fresh document makes the next image start a new file.
                 oPDFDoc = New PdfDocument()
@@ -378,7 +378,7 @@ SkipThis:
         Say("The Process is Complete!")
         Button6.Enabled = True
         If chkOpen.Checked = True Then
-            System.Diagnostics.Process.Start(ReplaceAnyCase(sPDFDIR, Filename_Only(sPDFDIR), ""))
+            System.Diagnostics.Process.Start(ReplaceAnyCase(sPDFPath, Filename_Only(sPDFPath), ""))
         End If
         Exit Sub
 ' The Start button is enabled again so a failure does not leave the form locked. Files not yet
@@ -439,16 +439,16 @@ L0:
 
     End Sub
 
-    Sub UpdateThing()
+    Sub UpdatePageSizeList()
         PSIZE.Visible = RadioButton1.Checked
     End Sub
 
     Private Sub RadioButton3_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton3.CheckedChanged
-        Call UpdateThing()
+        Call UpdatePageSizeList()
 
     End Sub
 
     Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton1.CheckedChanged
-        Call UpdateThing()
+        Call UpdatePageSizeList()
     End Sub
 End Class
