@@ -279,8 +279,7 @@ Public Class Main
             End If
 
 
-            Dim oPage = New PdfPage()
-            oPage = oPDFDoc.AddPage
+            Dim oPage = oPDFDoc.AddPage
 
             ' Page size in points is set to the pixel count, so a 1200x800 image gives a
             ' 1200x800-point page with one pixel per point.
