@@ -5,6 +5,18 @@ Imports Windows_Convert.Functions
 Imports Xunit
 
 Public Class MainTests
+    Implements IDisposable
+
+    ' Start saves the output folder as a setting; each test puts the user's own back after it.
+    Private ReadOnly savedFolder As String = RegLoad("tout", "")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If savedFolder <> "" Then
+            RegSave("tout", savedFolder)
+        ElseIf RegLoad("tout", "") <> "" Then
+            DeleteSetting(Windows_Convert.My.MyProject.Application.Info.Title, "Settings", "tout")
+        End If
+    End Sub
 
     ' Shows the program's own form (its default instance, as the generated Sub Main opens it)
     ' on a new STA thread, runs the body there and passes on what it threw.
@@ -203,36 +215,31 @@ Public Class MainTests
     Public Sub StartWritesOnePdfPerImageAndKeepsTheFolder()
         Dim d As String = NewFolder()
         Dim outDir As String = Path.Combine(d, "out", "sub")
-        Dim saved As String = RegLoad("tout", "")
-        Try
-            OnForm(Sub(f)
-                       List(f, MakeImage(d, "a.png", 30, 20), MakeImage(d, "b.png", 40, 50))
-                       f.chkOpen.Checked = False
-                       f.tOUT.Text = outDir
-                       Answer("Yes")
-                       f.Button6.PerformClick()
-                       Assert.Equal("30x20", Pages(Path.Combine(outDir, "a.pdf")))
-                       Assert.Equal("40x50", Pages(Path.Combine(outDir, "b.pdf")))
-                       Assert.Contains("/Image", File.ReadAllText(Path.Combine(outDir, "a.pdf")))
-                       Assert.True(Logged(f, "Saving a.pdf in "))
-                       Assert.True(Logged(f, "The Process is Complete!"))
+        OnForm(Sub(f)
+                   List(f, MakeImage(d, "a.png", 30, 20), MakeImage(d, "b.png", 40, 50))
+                   f.chkOpen.Checked = False
+                   f.tOUT.Text = outDir
+                   Answer("Yes")
+                   f.Button6.PerformClick()
+                   Assert.Equal("30x20", Pages(Path.Combine(outDir, "a.pdf")))
+                   Assert.Equal("40x50", Pages(Path.Combine(outDir, "b.pdf")))
+                   Assert.Contains("/Image", File.ReadAllText(Path.Combine(outDir, "a.pdf")))
+                   Assert.True(Logged(f, "Saving a.pdf in "))
+                   Assert.True(Logged(f, "The Process is Complete!"))
 
-                       f.RadioButton6.Checked = True
-                       Answer("Yes")
-                       f.Button6.PerformClick()
-                       Assert.Equal("40x50", Pages(Path.Combine(d, "b.pdf")))
+                   f.RadioButton6.Checked = True
+                   Answer("Yes")
+                   f.Button6.PerformClick()
+                   Assert.Equal("40x50", Pages(Path.Combine(d, "b.pdf")))
 
-                       ' On a chosen paper size the image is drawn too, not left out.
-                       f.RadioButton1.Checked = True
-                       Answer("Yes")
-                       f.Button6.PerformClick()
-                       Assert.Equal("595x842", Pages(Path.Combine(d, "b.pdf")))
-                       Assert.Contains("/Image", File.ReadAllText(Path.Combine(d, "b.pdf")))
-                   End Sub)
-            OnForm(Sub(f) Assert.Equal(outDir, f.tOUT.Text))
-        Finally
-            RegSave("tout", saved)
-        End Try
+                   ' On a chosen paper size the image is drawn too, not left out.
+                   f.RadioButton1.Checked = True
+                   Answer("Yes")
+                   f.Button6.PerformClick()
+                   Assert.Equal("595x842", Pages(Path.Combine(d, "b.pdf")))
+                   Assert.Contains("/Image", File.ReadAllText(Path.Combine(d, "b.pdf")))
+               End Sub)
+        OnForm(Sub(f) Assert.Equal(outDir, f.tOUT.Text))
     End Sub
 
     <Fact>
