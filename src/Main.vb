@@ -179,8 +179,8 @@ Public Class Main
 
     Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
 
-        ' Unlike the other handlers, any error here jumps to L0 and stops the whole run.
-        On Error GoTo L0
+        ' Unlike the other handlers, any error here jumps to StopOnError and stops the whole run.
+        On Error GoTo StopOnError
 
         If ListBox1.Items.Count = 0 Then
             MsgBox("You haven't added any files!", vbInformation, "Notice")
@@ -213,7 +213,6 @@ Public Class Main
         End If
 
         Dim sPDFName As String = "" ' If its a single
-        Dim sPDFFile As String = "" ' If its a single
         ' If it appears as though we're in single file mode
         If RadioButton4.Checked = True Then
             SaveFileDialog1.InitialDirectory = tOUT.Text
@@ -225,7 +224,6 @@ Public Class Main
             End If
 
             sPDFName = SaveFileDialog1.FileName
-            sPDFFile = Filename_Only(sPDFName)
 
         End If
 
@@ -382,7 +380,7 @@ SkipThis:
         Exit Sub
 ' The Start button is enabled again so a failure does not leave the form locked. Files not yet
 ' processed are skipped.
-L0:
+StopOnError:
         Say("Error: " + Err.Description)
         Button6.Enabled = True
 
